@@ -225,6 +225,18 @@ Partial Public Class Form1
 
     End Sub
 
+    ''' <summary>
+    ''' Renames every .xml in the top level of myStream, with its .pdf and cancelacion.pdf, to
+    ''' "<issuer RFC> <receiver RFC> <UUID>".
+    ''' </summary>
+    Public Sub Rename()
+        ReDim CUERPO(30)
+        For Each foundfile In My.Computer.FileSystem.GetFiles(myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
+            DATOSXMLI()
+            RENOMBRAR()
+        Next
+    End Sub
+
     Public Sub RENOMBRAR()
         On Error Resume Next
         ESTADO = "VIGENTE"

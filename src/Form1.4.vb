@@ -77,6 +77,11 @@ Partial Public Class Form1
     Dim CImpuesto As String
     Dim CTasaOCuota As String
     Dim CImporte As String
+    Dim CTipoCombustible As String
+    Dim CFolioOperacion As String
+    Dim CNombreCombustible As String
+    Dim CValorUnitario As String
+    Dim CVImporte As String
 
     ''' <summary>
     ''' Reads the file named by foundfile start element by start element and fills the form's fields

@@ -18,6 +18,19 @@ Partial Public Class Form1
 
     Private Const INTERNET_COOKIE_HTTPONLY As Integer = &H2000
 
+    <System.Runtime.InteropServices.DllImport("wininet.dll", CharSet:=System.Runtime.InteropServices.CharSet.Unicode, EntryPoint:="InternetGetCookieExW", SetLastError:=True)>
+    Private Shared Function InternetGetCookieEx(ByVal url As String, ByVal cookieName As String, ByVal cookieData As StringBuilder, ByRef size As UInteger, ByVal flags As Integer, ByVal reserved As IntPtr) As Boolean
+    End Function
+
+    Public Enum Exec
+        OLECMDID_OPTICAL_ZOOM = 63
+    End Enum
+
+    Public Enum ExecOpt
+        OLECMDEXECOPT_DODEFAULT = 0
+        OLECMDEXECOPT_PROMPTUSER = 1
+    End Enum
+
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         System.Net.ServicePointManager.SecurityProtocol = 3072
         MsgBox("Este programa En su versión 5.2404 Se distribuye bajo Licencia de uso, sin garantia alguna o responsabilidad por su uso. Si te es de utilidad y/o deseas hacer algún comentario, mandar un email a soporte@servicios.example", MsgBoxStyle.Information, "Servicios Fiscales Ejemplo")
@@ -61,6 +74,10 @@ Partial Public Class Form1
         End Try
 
     End Sub
+    Private Sub Button9_Click(sender As Object, e As EventArgs) Handles Button9.Click
+        PerformZoom(100)
+    End Sub
+
     Private Sub ListBox1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ListBox1.SelectedIndexChanged
 
     End Sub
