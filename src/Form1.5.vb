@@ -1031,6 +1031,8 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                 End Select
 
             End While
+            ' Closed so that Rename, which Button1 runs next, can rename the file.
+            xmlreader.Close()
 
             ' Maximum is 500 and Value follows the file count. From the 501st file on, the
             ' assignment throws, On Error Resume Next skips it and the bar stays full.
@@ -1549,7 +1551,7 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
         ProgressBar1.Visible = False
         ' Closing flushes the buffered CSV lines; until then the file on disk may lack rows.
         IO.Close()
-        Process.Start(myStream & "\" & RFCCONT & ".CSV")
+        Process.Start(myStream & "\" & RFCCONT & "Hoja de Datos.CSV")
     End Sub
 
 End Class
