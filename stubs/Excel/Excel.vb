@@ -191,8 +191,7 @@ Public Class Range
 
     ''' <summary>Fits each column's width to what the range's rows hold.</summary>
     Public Sub AutoFit()
-        cellRange.Worksheet.Columns(cellRange.FirstColumn().ColumnNumber(), cellRange.LastColumn().ColumnNumber()) _
-            .AdjustToContents(cellRange.FirstRow().RowNumber(), cellRange.LastRow().RowNumber())
+        SheetColumns().AdjustToContents(cellRange.FirstRow().RowNumber(), cellRange.LastRow().RowNumber())
     End Sub
 
     Public WriteOnly Property NumberFormat As String
@@ -203,9 +202,14 @@ Public Class Range
 
     Public WriteOnly Property ColumnWidth As Double
         Set(value As Double)
-            cellRange.Worksheet.Columns(cellRange.FirstColumn().ColumnNumber(), cellRange.LastColumn().ColumnNumber()).Width = value
+            SheetColumns().Width = value
         End Set
     End Property
+
+    ''' <summary>The whole sheet columns that the range spans.</summary>
+    Private Function SheetColumns() As IXLColumns
+        Return cellRange.Worksheet.Columns(cellRange.FirstColumn().ColumnNumber(), cellRange.LastColumn().ColumnNumber())
+    End Function
 End Class
 
 Public Class Font
