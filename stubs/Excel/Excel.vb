@@ -152,7 +152,13 @@ Public Class Range
             Return New Range(cellRange.Cell(row, column).AsRange())
         End Get
         Set(value As Object)
-            cellRange.Cell(row, column).Value = value
+            ' Excel keeps a date-time written with a "T" (the CFDI's own form) as text, where
+            ' ClosedXML's Value would read it as a date; other values go in as Excel reads them.
+            If TypeOf value Is String AndAlso value.Contains("T") AndAlso Date.TryParse(value, Nothing) Then
+                cellRange.Cell(row, column).SetValue(Of String)(value)
+            Else
+                cellRange.Cell(row, column).Value = value
+            End If
         End Set
     End Property
 

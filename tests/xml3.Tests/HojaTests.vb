@@ -80,6 +80,7 @@ Public Class HojaTests
             Dim pago = RowOf(book, "COMPLEMENTO DE PAGO", U3)
             Assert.Equal({232.0, 200.0, 32.0}, {pago.Cell(12).GetDouble(), pago.Cell(14).GetDouble(), pago.Cell(15).GetDouble()})
             Assert.Equal(U2, pago.Cell(21).GetString())
+            Assert.Equal("2024-05-20T12:00:00", pago.Cell(17).GetString())
             Assert.Equal(232.0, RowOf(book, "PAGO", U3).Cell(19).GetDouble())
             Dim nomina = RowOf(book, "NOMINAS", U4)
             Assert.Equal({5000.0, 10.0, 600.0, 500.0, 4500.0, 500.0, 100.0, 4400.0},
