@@ -32,12 +32,12 @@ Partial Public Class Form1
     Dim LugarExpedicion As String
     Dim descripcion As String
     Dim descripcion2 As String
-    Dim importeiva As Single
-    Dim importeIEPS As Single
-    Dim importeisrretenido As Single
-    Dim importeivaretenido As Single
+    Dim importeiva As Double
+    Dim importeIEPS As Double
+    Dim importeisrretenido As Double
+    Dim importeivaretenido As Double
     Dim impuesto As String
-    Dim ISH As Single
+    Dim ISH As Double
     Dim ITL As String
     Dim moneda As String
     Dim tipocambio As String
@@ -220,6 +220,8 @@ Partial Public Class Form1
                         End If
                         reader.MoveToAttribute("certificado")
                         certificado = reader.Value
+                        reader.MoveToAttribute("Certificado")
+                        certificado = reader.Value
                         reader.MoveToAttribute("Moneda")
                         If reader.MoveToAttribute("Moneda") = False Then
                             moneda = ""
@@ -276,6 +278,7 @@ Partial Public Class Form1
                         rfcemisor = reader.Value
                         reader.MoveToAttribute("Rfc")
                         rfcemisor = reader.Value
+                        reader.MoveToElement()
                         reader.MoveToAttribute("nombre")
                         ' Commas in names become spaces, so every stored value is free of commas.
                         nombreemisor = Replace(reader.Value, ",", " ")
@@ -293,14 +296,19 @@ Partial Public Class Form1
                         ' The address parts have line breaks removed and commas replaced, then are
                         ' joined with single spaces into one line.
                         sucursal = Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
+                        reader.MoveToElement()
                         reader.MoveToAttribute("noExterior")
                         sucursal = sucursal & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
+                        reader.MoveToElement()
                         reader.MoveToAttribute("colonia")
                         sucursal = sucursal & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
+                        reader.MoveToElement()
                         reader.MoveToAttribute("municipio")
                         sucursal = sucursal & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
+                        reader.MoveToElement()
                         reader.MoveToAttribute("estado")
                         sucursal = sucursal & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
+                        reader.MoveToElement()
                         reader.MoveToAttribute("codigoPostal")
                         sucursal = sucursal & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
 
@@ -313,6 +321,7 @@ Partial Public Class Form1
                         rfcreceptor = reader.Value
                         reader.MoveToAttribute("Rfc")
                         rfcreceptor = reader.Value
+                        reader.MoveToElement()
                         reader.MoveToAttribute("nombre")
                         nombrereceptor = Replace(reader.Value, ",", " ")
                         reader.MoveToAttribute("Nombre")
@@ -321,6 +330,7 @@ Partial Public Class Form1
 
                     If reader.Name = "cfdi:Concepto" Then
                         reader.MoveToAttribute("cantidad")
+                        reader.MoveToAttribute("Cantidad")
                         ' The quantity starts the row text, and the description is appended to it
                         ' below.
                         descripcion = descripcion & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
@@ -339,9 +349,11 @@ Partial Public Class Form1
                             descripcion = descripcion
                             descripcion2 = descripcion2
                         Else
+                            descripcion = descripcion & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
                             descripcion2 = descripcion2 & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
                         End If
                         reader.MoveToAttribute("valorUnitario")
+                        reader.MoveToAttribute("ValorUnitario")
                         ' Each line item becomes one fixed-width row of 93 characters. Quantity
                         ' and description are padded or cut to 69, the unit value is right-aligned
                         ' in 11 and the amount in 13. For example, cantidad "2", descripcion
@@ -349,6 +361,7 @@ Partial Public Class Form1
                         ' padded to 69, then "      15.50", then "        31.00".
                         descripcion = Strings.Left(descripcion & StrDup(69, " "), 69) & Strings.Right(StrDup(11, " ") & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " "), 11)
                         reader.MoveToAttribute("importe")
+                        reader.MoveToAttribute("Importe")
                         descripcion = descripcion & Strings.Right(StrDup(13, " ") & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " "), 13)
                         ' The row index never exceeds 30, so CUERPO needs at least 31 slots. From
                         ' the 31st item on, every further row is written into slot 30 and replaces
@@ -430,13 +443,18 @@ Partial Public Class Form1
                         End If
                         reader.MoveToAttribute("Impuesto")
                         impuesto = reader.Value
+                        ' An exempt line has no Importe, and the reader would stay on Impuesto.
                         If (impuesto = "IVA") Or (impuesto = "002") Then
                             reader.MoveToAttribute("Importe")
-                            importeiva = importeiva + reader.Value
+                            If reader.MoveToAttribute("Importe") = True Then
+                                importeiva = importeiva + reader.Value
+                            End If
                         End If
                         If (impuesto = "IEPS") Or (impuesto = "003") Then
                             reader.MoveToAttribute("Importe")
-                            importeIEPS = importeIEPS + reader.Value
+                            If reader.MoveToAttribute("Importe") = True Then
+                                importeIEPS = importeIEPS + reader.Value
+                            End If
                         End If
 
                     End If
@@ -763,6 +781,7 @@ Partial Public Class Form1
             End Select
         Loop
         reader.Close()
+        xlapp.Quit()
     End Sub
 
 End Class
