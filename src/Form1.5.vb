@@ -32,6 +32,10 @@ Partial Public Class Form1
             ' reused without prompting.
             If FolderBrowserDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
                 myStream = FolderBrowserDialog1.SelectedPath
+            Else
+                ' Cancelled: nothing is written, rather than into the drive root.
+                xlApp.Quit()
+                Exit Sub
             End If
         Else
             myStream = myStream
@@ -254,7 +258,7 @@ Partial Public Class Form1
         ' This header has no DESCUENTO column, and its eighth column is the branch address alone.
         ' The rows below follow this layout, so CSV columns differ from the sheet columns at
         ' column 8 and from column 13 on.
-        IO.WriteLine("UUID,FOLIO,FECHA,TIPO CFDI,ESTADO,RFC EMISOR,NOMBRE EMISOR,SUCURSAL,RFC RECEPTOR,NOMBRE RECEPTOR,DESCRIPCION,SUBTOTAL,IVA,IEPS,IVA RETENIDO,ISR RETENIDO,ISH/IMPLOC,TOTAL,Condiciones de pago,Método de pago,Moneda,Tipo de Cambio")
+        IO.WriteLine("UUID,FOLIO,FECHA,TIPO CFDI,ESTADO,RFC EMISOR,NOMBRE EMISOR,SUCURSAL,RFC RECEPTOR,NOMBRE RECEPTOR,DESCRIPCION,SUBTOTAL,IVA,IEPS,IVA RETENIDO,ISR RETENIDO,ISH/IMPLOC,TOTAL,FormaDePago,Método de pago,Moneda,Tipo de Cambio")
 
         fila1 = 1
         fila2 = 1
@@ -304,6 +308,7 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
             TotalDeducciones = 0
             TotalPercepciones = 0
             TotalOtrosPagos = 0
+            COMBUSTIBLE = False
 
             ' Values are taken as elements arrive in document order, and a later element
             ' overwrites what an earlier one set.
@@ -413,6 +418,8 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                             End If
                             xmlreader.MoveToAttribute("certificado")
                             certificado = xmlreader.Value
+                            xmlreader.MoveToAttribute("Certificado")
+                            certificado = xmlreader.Value
                             xmlreader.MoveToAttribute("Moneda")
                             If xmlreader.MoveToAttribute("Moneda") = False Then
                                 moneda = ""
@@ -470,6 +477,7 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                             rfcemisor = xmlreader.Value
                             xmlreader.MoveToAttribute("Rfc")
                             rfcemisor = xmlreader.Value
+                            xmlreader.MoveToElement()
                             xmlreader.MoveToAttribute("nombre")
                             ' Commas become spaces so a name cannot split a CSV row into extra
                             ' columns.
@@ -487,14 +495,19 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                             ' Carriage returns and line feeds are stripped and commas turned into
                             ' spaces, so the branch address stays one field on one CSV line.
                             sucursal = Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
+                            xmlreader.MoveToElement()
                             xmlreader.MoveToAttribute("noExterior")
                             sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
+                            xmlreader.MoveToElement()
                             xmlreader.MoveToAttribute("colonia")
                             sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
+                            xmlreader.MoveToElement()
                             xmlreader.MoveToAttribute("municipio")
                             sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
+                            xmlreader.MoveToElement()
                             xmlreader.MoveToAttribute("estado")
                             sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
+                            xmlreader.MoveToElement()
                             xmlreader.MoveToAttribute("codigoPostal")
                             sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
                         End If
@@ -504,6 +517,7 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                             rfcreceptor = xmlreader.Value
                             xmlreader.MoveToAttribute("Rfc")
                             rfcreceptor = xmlreader.Value
+                            xmlreader.MoveToElement()
                             xmlreader.MoveToAttribute("nombre")
                             nombrereceptor = Replace(xmlreader.Value, ",", " ")
                             xmlreader.MoveToAttribute("Nombre")
@@ -513,6 +527,7 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                         If xmlreader.Name = "cfdi:Concepto" Then
 
                             xmlreader.MoveToAttribute("cantidad")
+                            xmlreader.MoveToAttribute("Cantidad")
 
                             ' The concept text starts with the quantity, so the fixed-width line
                             ' reads quantity, description, unit value, amount.
@@ -525,16 +540,17 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                                 descripcion = descripcion & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
                                 descripcion2 = descripcion2 & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
                             End If
-                            ' A capitalized Descripcion is added to descripcion2 only; the
-                            ' fixed-width line in descripcion uses just the lowercase attribute.
+                            ' A capitalized Descripcion goes into both, as the lowercase one does.
                             xmlreader.MoveToAttribute("Descripcion")
                             If xmlreader.MoveToAttribute("Descripcion") = False Then
                                 descripcion = descripcion
                                 descripcion2 = descripcion2
                             Else
+                                descripcion = descripcion & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
                                 descripcion2 = descripcion2 & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
                             End If
                             xmlreader.MoveToAttribute("valorUnitario")
+                            xmlreader.MoveToAttribute("ValorUnitario")
 
                             ' Each concept becomes one fixed-width line of 93 characters: quantity
                             ' and description padded or cut to 69, the unit value right-aligned in
@@ -545,6 +561,7 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
 
 
                             xmlreader.MoveToAttribute("importe")
+                            xmlreader.MoveToAttribute("Importe")
                             descripcion = descripcion & Microsoft.VisualBasic.Right(StrDup(13, " ") & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " "), 13)
 
                             ' CUERPO takes one line per concept with the index capped at 30.
@@ -647,13 +664,18 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                             End If
                             xmlreader.MoveToAttribute("Impuesto")
                             impuesto = xmlreader.Value
+                            ' An exempt line has no Importe, and the reader would stay on Impuesto.
                             If impuesto = "IVA" Or impuesto = "002" Then
                                 xmlreader.MoveToAttribute("Importe")
-                                importeiva = importeiva + xmlreader.Value
+                                If xmlreader.MoveToAttribute("Importe") = True Then
+                                    importeiva = importeiva + xmlreader.Value
+                                End If
                             End If
                             If impuesto = "IEPS" Or impuesto = "003" Then
                                 xmlreader.MoveToAttribute("Importe")
-                                importeIEPS = importeIEPS + xmlreader.Value
+                                If xmlreader.MoveToAttribute("Importe") = True Then
+                                    importeIEPS = importeIEPS + xmlreader.Value
+                                End If
                             End If
                         End If
 
@@ -1014,7 +1036,7 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                                 selloSAT = xmlreader.Value
                             End If
 
-                            xmlreader.MoveToAttribute(" Version")
+                            xmlreader.MoveToAttribute("Version")
                             Version = xmlreader.Value
                         End If
 
@@ -1067,7 +1089,7 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                 xlWorkBook.Sheets(1).cells(fila1 + 3, 15) = importeIEPS
                 xlWorkBook.Sheets(1).cells(fila1 + 3, 16) = importeivaretenido
                 xlWorkBook.Sheets(1).cells(fila1 + 3, 17) = importeisrretenido
-                xlWorkBook.Sheets(1).cells(fila1 + 3, 18) = ISH * -1
+                xlWorkBook.Sheets(1).cells(fila1 + 3, 18) = ISH
                 xlWorkBook.Sheets(1).cells(fila1 + 3, 19) = total
             End If
             xlWorkBook.Sheets(1).cells(fila1 + 3, 20) = forpago
@@ -1116,7 +1138,7 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                     xlWorkBook.Sheets(2).cells(fila2 + 3, 15) = importeIEPS
                     xlWorkBook.Sheets(2).cells(fila2 + 3, 16) = importeivaretenido
                     xlWorkBook.Sheets(2).cells(fila2 + 3, 17) = importeisrretenido
-                    xlWorkBook.Sheets(2).cells(fila2 + 3, 18) = ISH * -1
+                    xlWorkBook.Sheets(2).cells(fila2 + 3, 18) = ISH
                     xlWorkBook.Sheets(2).cells(fila2 + 3, 19) = total
                 End If
                 xlWorkBook.Sheets(2).cells(fila2 + 3, 20) = forpago
@@ -1159,7 +1181,7 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                     xlWorkBook.Sheets(3).cells(fila3 + 3, 15) = importeIEPS
                     xlWorkBook.Sheets(3).cells(fila3 + 3, 16) = importeivaretenido
                     xlWorkBook.Sheets(3).cells(fila3 + 3, 17) = importeisrretenido
-                    xlWorkBook.Sheets(3).cells(fila3 + 3, 18) = ISH * -1
+                    xlWorkBook.Sheets(3).cells(fila3 + 3, 18) = ISH
                     xlWorkBook.Sheets(3).cells(fila3 + 3, 19) = total
                 End If
                 xlWorkBook.Sheets(3).cells(fila3 + 3, 20) = forpago
@@ -1204,7 +1226,7 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                     xlWorkBook.Sheets(4).cells(fila4 + 3, 15) = importeIEPS
                     xlWorkBook.Sheets(4).cells(fila4 + 3, 16) = importeivaretenido
                     xlWorkBook.Sheets(4).cells(fila4 + 3, 17) = importeisrretenido
-                    xlWorkBook.Sheets(4).cells(fila4 + 3, 18) = ISH * -1
+                    xlWorkBook.Sheets(4).cells(fila4 + 3, 18) = ISH
                     xlWorkBook.Sheets(4).cells(fila4 + 3, 19) = total
                 End If
                 xlWorkBook.Sheets(4).cells(fila4 + 3, 20) = forpago
@@ -1243,7 +1265,7 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                 xlWorkBook.Sheets(6).cells(fila6 + 3, 17) = FechaPago
                 xlWorkBook.Sheets(6).cells(fila6 + 3, 18) = FormaDePagoP
                 xlWorkBook.Sheets(6).cells(fila6 + 3, 19) = MetodoDePagoDR
-                xlWorkBook.Sheets(6).cells(fila6 + 3, 20) = MonedaP
+                xlWorkBook.Sheets(6).cells(fila6 + 3, 20) = MonedaDR
                 xlWorkBook.Sheets(6).cells(fila6 + 3, 21) = IdDocumento
                 If tipoDeComprobante = "E" Then
                     IO.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & ",-" & SUBtotal & ",-" & importeiva & ",-" & importeIEPS & ",-" & importeivaretenido & ",-" & importeisrretenido & ",-" & ISH & ",-" & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
@@ -1279,7 +1301,7 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                     xlWorkBook.Sheets(5).cells(fila5 + 3, 15) = importeIEPS
                     xlWorkBook.Sheets(5).cells(fila5 + 3, 16) = importeivaretenido
                     xlWorkBook.Sheets(5).cells(fila5 + 3, 17) = importeisrretenido
-                    xlWorkBook.Sheets(5).cells(fila5 + 3, 18) = ISH * -1
+                    xlWorkBook.Sheets(5).cells(fila5 + 3, 18) = ISH
                     xlWorkBook.Sheets(5).cells(fila5 + 3, 19) = total
                 End If
                 xlWorkBook.Sheets(5).cells(fila5 + 3, 20) = forpago

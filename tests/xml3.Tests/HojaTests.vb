@@ -39,8 +39,23 @@ Public Class HojaTests
             Assert.Equal(116.0, todos.Cell(6, 19).GetDouble())
         End Using
         Dim csv = File.ReadAllLines(Path.Combine(dir, "BBB010101BBB RecibidasHoja de Datos.CSV"))
-        Assert.Equal("UUID,FOLIO,FECHA,TIPO CFDI,ESTADO,RFC EMISOR,NOMBRE EMISOR,SUCURSAL,RFC RECEPTOR,NOMBRE RECEPTOR,DESCRIPCION,SUBTOTAL,IVA,IEPS,IVA RETENIDO,ISR RETENIDO,ISH/IMPLOC,TOTAL,Condiciones de pago,Método de pago,Moneda,Tipo de Cambio", csv(1))
+        Assert.Equal("UUID,FOLIO,FECHA,TIPO CFDI,ESTADO,RFC EMISOR,NOMBRE EMISOR,SUCURSAL,RFC RECEPTOR,NOMBRE RECEPTOR,DESCRIPCION,SUBTOTAL,IVA,IEPS,IVA RETENIDO,ISR RETENIDO,ISH/IMPLOC,TOTAL,FormaDePago,Método de pago,Moneda,Tipo de Cambio", csv(1))
         Assert.Equal(U1 & ",A 1,2024-05-10T10:00:00,I,VIGENTE,AAA010101AAA,EMISOR SA,,BBB010101BBB,RECEPTOR SA, SERVICIO,100.00,16,0,0,0,0,116.00,03,PUE,MXN,", csv(2))
+    End Sub
+
+    <Fact>
+    Sub TaxAmountsKeepTheirCentsAndSignAndAnExemptLineAddsNothing()
+        Dim dir = NewFolder()
+        Dim ish = "<implocal:ImpuestosLocales xmlns:implocal=""http://www.sat.gob.mx/implocal"" version=""1.0"" TotaldeRetenciones=""0.00"" TotaldeTraslados=""30.00""><implocal:TrasladosLocales ImpLocTrasladado=""ISH"" TasadeTraslado=""3.00"" Importe=""30.00""/></implocal:ImpuestosLocales>"
+        File.WriteAllText(Path.Combine(dir, "a.xml"), Xml(U1, "I", "PUE", "771604.88", "123456.78", "895091.66", extra:=ish) _
+            .Replace("Importe=""123456.78""/>", "Importe=""123456.78""/><cfdi:Traslado Base=""10.00"" Impuesto=""002"" TipoFactor=""Exento""/>"))
+
+        Using book = Report(dir)
+            Dim row = RowOf(book, "TODOS", U1)
+            Assert.Equal({123456.78, 30.0}, {row.Cell(14).GetDouble(), row.Cell(18).GetDouble()})
+        End Using
+        Dim csv = File.ReadAllLines(Path.Combine(dir, "BBB010101BBB RecibidasHoja de Datos.CSV"))
+        Assert.EndsWith(", SERVICIO,771604.88,123456.78,0,0,0,30,895091.66,03,PUE,MXN,", csv(2))
     End Sub
 
     <Fact>
@@ -110,6 +125,14 @@ Public Class HojaTests
             "<ecc12:EstadoDeCuentaCombustible xmlns:ecc12=""http://www.sat.gob.mx/EstadoDeCuentaCombustible12"" Version=""1.2""><ecc12:Conceptos>" &
             String.Format(concepto, 5001, "2.5", "50.00", "8.00") & String.Format(concepto, 5002, "1.5", "30.00", "4.80") &
             "</ecc12:Conceptos></ecc12:EstadoDeCuentaCombustible>"))
+        ' The folder lists its files in no set order: the ordinary invoice takes a name listed after the fuel statement.
+        Dim n = 0
+        Do
+            n += 1
+            File.WriteAllText(Path.Combine(dir, n & ".xml"), Xml(U2, "I", "PUE", "100.00", "16.00", "116.00"))
+            If Path.GetFileName(Directory.GetFiles(dir).Last()) = n & ".xml" Then Exit Do
+            File.Delete(Path.Combine(dir, n & ".xml"))
+        Loop
 
         Using book = Report(dir)
             Dim fuel = book.Worksheet("Combustible")
@@ -117,6 +140,7 @@ Public Class HojaTests
             Assert.Equal({"5001", "2.5", "1", "F5001", "Magna", "20", "50", "IVA", "8"},
                          {12, 16, 17, 18, 19, 20, 21, 22, 24}.Select(Function(c) fuel.Cell(4, c).GetString()).ToArray())
             Assert.Equal({"5002", "1.5", "30", "4.8"}, {12, 16, 21, 24}.Select(Function(c) fuel.Cell(5, c).GetString()).ToArray())
+            Assert.Null(RowOf(book, "Combustible", U2))
             Assert.Equal("TOTALES", fuel.Cell(7, 11).GetString())
             Assert.Equal(12.8, fuel.Cell(7, 24).GetDouble(), 6)
         End Using
