@@ -29,16 +29,17 @@ Partial Public Class Form1
         Dim rfce As String
         Dim rfcr As String
         Dim concepto As String
-        Dim trasimporte As Single
-        Dim iepsimporte As Single
-        Dim retimporte As Single
-        Dim retimporte2 As Single
+        Dim trasimporte As Double
+        Dim iepsimporte As Double
+        Dim retimporte As Double
+        Dim retimporte2 As Double
         Dim tiporetencion As String
         Dim tipotraslado As String
         Dim uuid As String
         Dim UUIDfecha As String
         Dim selloCFD As String
         Dim selloSAT As String
+        Dim noCertificadoSAT As String
         Dim versionCFD As String
         Dim interA As Short
         Dim interB As Short
@@ -81,6 +82,7 @@ Partial Public Class Form1
         ' query results page.
         If InStr(xDoz.Url.ToString, "Consulta") = 0 Then
             MsgBox("Por Favor, realice una consulta de Comprobantes Emitidos o Recibidos, Primero")
+            objExcel.Quit()
         Else
             ' Mid is 1-based, so this keeps the label text from its 17th character on. The trimmed
             ' result becomes the base name of the CSV and xlsx files.
@@ -101,6 +103,10 @@ Partial Public Class Form1
                 textalmacen.WriteLine("soporte@proveedor.example Sus Archivos XML se guardaron en " & dir)
                 textalmacen.WriteLine("UUID,FOLIO,FECHA,TIPO CFDI,ESTADO,RFC EMISOR,NOMBRE EMISOR,SUCURSAL,RFC RECEPTOR,NOMBRE RECEPTOR,DESCRIPCION,SUBTOTAL,IVA,IEPS,IVA RETENIDO,ISR RETENIDO,TOTAL,Condiciones de pago,Método de pago,Moneda,Tipo de Cambio")
 
+            Else
+                ' Cancelled: nothing is downloaded, rather than into the drive root.
+                objExcel.Quit()
+                Exit Sub
             End If
             ' Row 1 holds the headers and row 2 stays empty. Data rows are written at j + 3, so
             ' the first invoice lands on row 3.
@@ -194,8 +200,8 @@ Partial Public Class Form1
                 ' Without a resolver, external DTDs and entities referenced by the downloaded XML
                 ' are not fetched.
                 reader.XmlResolver = Nothing
-                ' The array holds 21 lines, indices 0 to 20. A 22nd cfdi:Concepto throws
-                ' IndexOutOfRangeException. Unused slots stay Nothing and print as blank lines.
+                ' The array holds 21 lines, indices 0 to 20. From the 22nd cfdi:Concepto on, each
+                ' one is written into slot 20. Unused slots stay Nothing and print as blank lines.
                 Dim totalLandas(20) As String
                 Dim tot As Integer = 0
                 While (reader.Read())
@@ -204,8 +210,8 @@ Partial Public Class Form1
                         Case XmlNodeType.Element
                             ' Attribute names are case-sensitive. When MoveToAttribute finds no
                             ' attribute it returns False and leaves the reader where it was.
-                            ' reader.Value then still returns the last attribute found, so a
-                            ' missing "serie" repeats the value of "tipoDeComprobante".
+                            ' reader.Value then still returns the last attribute found, so an
+                            ' optional one is sought from the element, whose Value is "".
                             If reader.Name = "cfdi:Comprobante" Then
                                 reader.MoveToAttribute("fecha")
                                 fecha = reader.Value
@@ -215,8 +221,10 @@ Partial Public Class Form1
                                 total = reader.Value
                                 reader.MoveToAttribute("tipoDeComprobante")
                                 tipoCFDI = reader.Value
+                                reader.MoveToElement()
                                 reader.MoveToAttribute("serie")
                                 serie2 = reader.Value
+                                reader.MoveToElement()
                                 reader.MoveToAttribute("folio")
                                 folio2 = reader.Value
                                 reader.MoveToAttribute("sello")
@@ -278,6 +286,7 @@ Partial Public Class Form1
                             If reader.Name = "cfdi:Emisor" Then
                                 reader.MoveToAttribute("rfc")
                                 rfce = reader.Value
+                                reader.MoveToElement()
                                 reader.MoveToAttribute("nombre")
                                 nombre = Replace(reader.Value, ",", " ")
                                 direccion = ""
@@ -287,20 +296,26 @@ Partial Public Class Form1
                                 ' CR/LF are stripped and commas turned into spaces so the value
                                 ' cannot split a CSV row or field.
                                 direccion = Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
+                                reader.MoveToElement()
                                 reader.MoveToAttribute("noExterior")
                                 direccion = direccion & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
+                                reader.MoveToElement()
                                 reader.MoveToAttribute("colonia")
                                 direccion = direccion & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
+                                reader.MoveToElement()
                                 reader.MoveToAttribute("municipio")
                                 direccion = direccion & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
+                                reader.MoveToElement()
                                 reader.MoveToAttribute("estado")
                                 direccion = direccion & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
+                                reader.MoveToElement()
                                 reader.MoveToAttribute("codigoPostal")
                                 direccion = direccion & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
                             End If
                             If reader.Name = "cfdi:Receptor" Then
                                 reader.MoveToAttribute("rfc")
                                 rfcr = reader.Value
+                                reader.MoveToElement()
                                 reader.MoveToAttribute("nombre")
                                 nombrec = Replace(reader.Value, ",", " ")
                             End If
@@ -321,6 +336,9 @@ Partial Public Class Form1
                                 concepto = Strings.Left(concepto & StrDup(69, " "), 69) & Strings.Right(StrDup(11, " ") & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " "), 11)
                                 reader.MoveToAttribute("importe")
                                 concepto = concepto & Strings.Right(StrDup(13, " ") & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " "), 13)
+                                If tot > 20 Then
+                                    tot = 20
+                                End If
                                 totalLandas(tot) = concepto
                                 tot = tot + 1
                                 concepto = ""
@@ -330,9 +348,8 @@ Partial Public Class Form1
                                 tiporetencion = reader.Value
                                 If tiporetencion = "IVA" Then
                                     reader.MoveToAttribute("importe")
-                                    ' CDbl parses with the current culture. The sums are Single,
-                                    ' so they keep about seven significant digits: 1234567.89 is
-                                    ' held as 1234567.875.
+                                    ' CDbl parses with the current culture. The sums are Double,
+                                    ' so large amounts keep their cents.
                                     retimporte2 = retimporte2 + CDbl(reader.Value)
                                 End If
                                 If tiporetencion = "ISR" Then
@@ -352,6 +369,8 @@ Partial Public Class Form1
                                 selloSAT = reader.Value
                                 reader.MoveToAttribute("version")
                                 versionCFD = reader.Value
+                                reader.MoveToAttribute("noCertificadoSAT")
+                                noCertificadoSAT = reader.Value
                             End If
                             ' Transferred IVA and IEPS are summed separately across every
                             ' cfdi:Traslado element met in the document.
@@ -459,11 +478,12 @@ Partial Public Class Form1
                     disenio.DrawString(selloSAT, fuente2, XBrushes.Black, New XRect(25, 690, pdfdoc.Width.Point - 75, pdfdoc.Height.Point), XStringFormats.TopLeft)
                     disenio.DrawString("Cadena Original del complemento de certificación digital del SAT", fuente, XBrushes.Black, New XRect(25, 720, pdfdoc.Width.Point - 75, pdfdoc.Height.Point), XStringFormats.TopLeft)
                     ' selloSAT is reused to hold the "||...||" chain built from the stamp fields
-                    ' before the same chunking is applied.
-                    selloSAT = "||" & versionCFD & "|" & uuid & "|" & UUIDfecha & "|" & selloCFD & "|" & noCertificado2 & "||"
+                    ' before the same chunking is applied. The seal goes in without the spaces
+                    ' added above for wrapping.
+                    selloSAT = "||" & versionCFD & "|" & uuid & "|" & UUIDfecha & "|" & Replace(selloCFD, " ", "") & "|" & noCertificadoSAT & "||"
                     selloSAT = Mid(selloSAT, 1, 92) & " " & Mid(selloSAT, 93, 92) & " " & Mid(selloSAT, 185)
                     disenio.DrawString(selloSAT, fuente2, XBrushes.Black, New XRect(25, 730, pdfdoc.Width.Point - 75, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    dibujo.DrawString("No de Serie del Certificado del SAT:" & noCertificado2, fuente, XBrushes.Black, New XRect(0, 780, 612, 780), XStringFormats.TopCenter)
+                    dibujo.DrawString("No de Serie del Certificado del SAT:" & noCertificadoSAT, fuente, XBrushes.Black, New XRect(0, 780, 612, 780), XStringFormats.TopCenter)
                     dibujo.DrawString("Fecha y hora de certificación:" & UUIDfecha, fuente, XBrushes.Black, New XRect(0, 800, 612, 800), XStringFormats.TopCenter)
                     dibujo.DrawString("Este documento es una representación impresa de un CFDI", fuente2, XBrushes.Black, New XRect(0, 820, 612, 820), XStringFormats.TopCenter)
                     Dim pen As XPen = New XPen(XColor.FromArgb(255, 0, 0))
@@ -489,7 +509,7 @@ Partial Public Class Form1
 
                 ' For "egreso" rows a minus sign is put in front of each amount in the CSV, so
                 ' "100.00" becomes "-100.00". The Excel rows below get the unsigned values.
-                If tipoCFDI = "egreso" Then textalmacen.WriteLine(uuid & "," & serie2 & " " & folio2 & "," & fecha & "," & tipoCFDI & "," & cancelado & "," & rfce & "," & nombre & "," & direccion & "," & rfcr & "," & nombrec & "," & exNombre & ",-" & subtotal & ",-" & trasimporte & ",-" & iepsimporte & ",-" & retimporte2 & ",-" & retimporte & ",-" & total & "," & Formadepago & "," & MetodoDePago & "," & Moneda2 & "," & TipoCambio2) Else textalmacen.WriteLine(uuid & "," & serie2 & " " & folio2 & "," & fecha & "," & tipoCFDI & "," & cancelado & "," & rfce & "," & nombre & "," & direccion & "," & rfcr & "," & nombrec & "," & exNombre & "," & subtotal & "," & trasimporte & "," & iepsimporte & "," & retimporte2 & "," & retimporte & "," & total & "," & Formadepago & "," & MetodoDePago & "," & Moneda2 & "," & TipoCambio2)
+                If tipoCFDI = "egreso" Then textalmacen.WriteLine(uuid & "," & serie2 & " " & folio2 & "," & fecha & "," & tipoCFDI & "," & cancelado & "," & rfce & "," & nombre & "," & direccion & "," & rfcr & "," & nombrec & "," & exNombre & ",-" & subtotal & ",-" & trasimporte & ",-" & iepsimporte & ",-" & retimporte2 & ",-" & retimporte & ",-" & total & "," & CondicionesDePago & "," & MetodoDePago & "," & Moneda2 & "," & TipoCambio2) Else textalmacen.WriteLine(uuid & "," & serie2 & " " & folio2 & "," & fecha & "," & tipoCFDI & "," & cancelado & "," & rfce & "," & nombre & "," & direccion & "," & rfcr & "," & nombrec & "," & exNombre & "," & subtotal & "," & trasimporte & "," & iepsimporte & "," & retimporte2 & "," & retimporte & "," & total & "," & CondicionesDePago & "," & MetodoDePago & "," & Moneda2 & "," & TipoCambio2)
                 ' Row j + 3 keeps the sheet aligned with the header in row 1 and the empty row 2.
                 objBooks.Sheets(1).cells(j + 3, 1) = uuid
                 objBooks.Sheets(1).cells(j + 3, 2) = serie2 & " " & folio2
@@ -508,12 +528,13 @@ Partial Public Class Form1
                 objBooks.Sheets(1).cells(j + 3, 15) = retimporte2
                 objBooks.Sheets(1).cells(j + 3, 16) = retimporte
                 objBooks.Sheets(1).cells(j + 3, 17) = total
-                objBooks.Sheets(1).cells(j + 3, 18) = Formadepago
+                objBooks.Sheets(1).cells(j + 3, 18) = CondicionesDePago
                 objBooks.Sheets(1).cells(j + 3, 19) = MetodoDePago
                 objBooks.Sheets(1).cells(j + 3, 20) = Moneda2
                 objBooks.Sheets(1).cells(j + 3, 21) = TipoCambio2
             Next
 
+            temp2.Dispose()
             ' This runs only when exactly 500 invoices were processed.
             If interA = 500 Then
                 nuevaconsulta()
