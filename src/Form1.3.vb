@@ -160,6 +160,7 @@ Partial Public Class Form1
 
         Next
         Dim fileReader As String
+        Dim fallidos As Integer = 0
         ProgressBar1.Maximum = ListBox1.Items.Count
         Dim client As New WebClient()
 
@@ -182,43 +183,54 @@ Partial Public Class Form1
             lb1 = ListBox1.Items.Count
         End If
         For i = 0 To lb1 - 1
+            Err.Clear()
             ProgressBar1.Value = i
             fileReader = ListBox1.Items(i).ToString.Trim
             TextBox1.Text = fileReader & TextBox1.Text
-            If Len(i) = 1 Then
+            If Len(CStr(i)) = 1 Then
                 client.DownloadFile(fileReader, myStream & "\" & "0" & i & ".xml")
             Else
                 client.DownloadFile(fileReader, myStream & "\" & i & ".xml")
 
             End If
+            If Err.Number <> 0 Then fallidos = fallidos + 1
         Next i
         For i = 0 To indicelb1 - 1
+            Err.Clear()
             fileReader = ListBox2.Items(i).ToString.Trim
             final = Len(fileReader)
             inicio = InStr(fileReader, "h")
             count = (fileReader.Substring(0, inicio - 1))
             fileReader = fileReader.Substring(inicio - 1)
-            If Len(count) = 1 Then
+            If Len(CStr(count)) = 1 Then
                 client.DownloadFile(fileReader, myStream & "\" & "0" & count & ".pdf")
             Else
                 client.DownloadFile(fileReader, myStream & "\" & count & ".pdf")
             End If
+            If Err.Number <> 0 Then fallidos = fallidos + 1
         Next i
         For i = 0 To riga - 1
+            Err.Clear()
             fileReader = ListBox3.Items(i).ToString.Trim
             final = Len(fileReader)
             inicio = InStr(fileReader, "h")
             count = (fileReader.Substring(0, inicio - 1))
             fileReader = fileReader.Substring(inicio - 1)
-            If Len(count) = 1 Then
+            If Len(CStr(count)) = 1 Then
                 client.DownloadFile(fileReader, myStream & "\" & "0" & count & "cancelacion" & ".pdf")
             Else
                 client.DownloadFile(fileReader, myStream & "\" & count & "cancelacion" & ".pdf")
             End If
+            If Err.Number <> 0 Then fallidos = fallidos + 1
         Next i
+        client.Dispose()
         ProgressBar1.Visible = False
         Cursor = Cursors.Default
-        MsgBox("se bajaron " & lb1 & " Archivos en " & myStream & "\", vbInformation + vbOKOnly, "Servicios Fiscales Ejemplo")
+        If fallidos > 0 Then
+            MsgBox("no se pudieron bajar " & fallidos & " Archivos en " & myStream & "\", vbExclamation + vbOKOnly, "Servicios Fiscales Ejemplo")
+        Else
+            MsgBox("se bajaron " & lb1 & " Archivos en " & myStream & "\", vbInformation + vbOKOnly, "Servicios Fiscales Ejemplo")
+        End If
         ListBox1.Items.Clear()
         ListBox2.Items.Clear()
         ListBox3.Items.Clear()
