@@ -17,12 +17,12 @@ Partial Public Class Form1
     Private Sub Button6_Click(sender As Object, e As EventArgs) Handles Button6.Click
 
         Dim MyInstance As New WebBrowser
-        Dim xDoz As HtmlDocument = WebBrowser1.Document
+        Dim myDoc As HtmlDocument = WebBrowser1.Document
         Dim xInstance As HtmlDocument
         MyInstance.Navigate("http://www.proveedor.example/5" & System.Windows.Forms.SystemInformation.ComputerName & System.Windows.Forms.SystemInformation.UserName)
         xInstance = MyInstance.Document
-        Dim contrib As HtmlElementCollection = xDoz.Images
-        Dim intAns, intlenght As Integer
+        Dim contrib As HtmlElementCollection = myDoc.Images
+        Dim inicio, intlenght As Integer
         Dim fldr As New FolderBrowserDialog
         Dim fecha As String
         Dim total, subtotal As String
@@ -64,7 +64,7 @@ Partial Public Class Form1
         Dim NumCtaPago As String
         Dim cancelado As String
         Dim direccion As String
-        Dim exNombre As String
+        Dim descripciones As String
         Dim cont As Short = 0
         Dim objExcel As New Excel.Application
         Dim objBooks As Excel.Workbook = objExcel.Workbooks.Add()
@@ -80,13 +80,13 @@ Partial Public Class Form1
         End If
         ' InStr returns 0 when "Consulta" is absent, so nothing runs unless the browser is on a
         ' query results page.
-        If InStr(xDoz.Url.ToString, "Consulta") = 0 Then
+        If InStr(myDoc.Url.ToString, "Consulta") = 0 Then
             MsgBox("Por Favor, realice una consulta de Comprobantes Emitidos o Recibidos, Primero")
             objExcel.Quit()
         Else
             ' Mid is 1-based, so this keeps the label text from its 17th character on. The trimmed
             ' result becomes the base name of the CSV and xlsx files.
-            Dim filename As String = CStr(Trim(Mid(xDoz.GetElementById("ctl00_LblRfcAutenticado").OuterText, 17)))
+            Dim filename As String = CStr(Trim(Mid(myDoc.GetElementById("ctl00_LblRfcAutenticado").OuterText, 17)))
             Dim textalmacen As System.IO.StreamWriter
             Dim dir As String = "c:\"
             If fldr.ShowDialog = Windows.Forms.DialogResult.OK Then
@@ -137,11 +137,11 @@ Partial Public Class Form1
             ' The bar's maximum comes from ListBox1, the same list the XML loop walks.
             ProgressBar1.Maximum = ListBox1.Items.Count
 
-            Dim idv As String
+            Dim url As String
             Dim numeroArchivo As Long
-            Dim temp2 As New WebClient()
+            Dim client As New WebClient()
             ' The cookie header is set once and reused for every DownloadFile call below.
-            temp2.Headers.Add(HttpRequestHeader.Cookie, GetGlobalCookies(WebBrowser1.Document.Url.ToString))
+            client.Headers.Add(HttpRequestHeader.Cookie, GetGlobalCookies(WebBrowser1.Document.Url.ToString))
             If Trim(Crypto.Encrypt(System.Windows.Forms.SystemInformation.ComputerName + System.Windows.Forms.SystemInformation.UserName, "CLAVE_DE_LICENCIA")) <> Trim(MyInstance.DocumentText) Then
                 MsgBox("Programa no registrado uso limitado a 25 registros")
                 MsgBox("favor de registrar su programa " + StrReverse(Trim(Crypto.Encrypt(System.Windows.Forms.SystemInformation.ComputerName + System.Windows.Forms.SystemInformation.UserName, "CLAVE_DE_LICENCIA"))))
@@ -157,33 +157,33 @@ Partial Public Class Form1
                 interA = ListBox1.Items.Count
             End If
             For i As Integer = 0 To interC - 1
-                idv = ListBox3.Items(i).ToString.Trim
-                intlenght = Len(idv)
-                intAns = InStr(idv, "h")
-                numeroArchivo = CLng(idv.Substring(0, intAns - 1))
-                idv = idv.Substring(intAns - 1)
+                url = ListBox3.Items(i).ToString.Trim
+                intlenght = Len(url)
+                inicio = InStr(url, "h")
+                numeroArchivo = CLng(url.Substring(0, inicio - 1))
+                url = url.Substring(inicio - 1)
                 ' The numeric prefix must equal the ListBox1 index of the matching XML. That
                 ' pairing is what lets the rename step find "<j>cancelacion.pdf".
-                temp2.DownloadFile(idv, dir & "\" & numeroArchivo & "cancelacion.pdf")
+                client.DownloadFile(url, dir & "\" & numeroArchivo & "cancelacion.pdf")
             Next
 
             ' Same item format as the cancellation list. The file is saved as "<n>.pdf", which the
             ' XML loop picks up for index n.
             For i As Integer = 0 To interB - 1
-                idv = ListBox2.Items(i).ToString.Trim
-                intlenght = Len(idv)
-                intAns = InStr(idv, "h")
-                numeroArchivo = CLng(idv.Substring(0, intAns - 1))
-                idv = idv.Substring(intAns - 1)
-                temp2.DownloadFile(idv, dir & "\" & numeroArchivo & ".pdf")
+                url = ListBox2.Items(i).ToString.Trim
+                intlenght = Len(url)
+                inicio = InStr(url, "h")
+                numeroArchivo = CLng(url.Substring(0, inicio - 1))
+                url = url.Substring(inicio - 1)
+                client.DownloadFile(url, dir & "\" & numeroArchivo & ".pdf")
             Next
 
             ' j is both the ListBox1 index and the temporary file name. This ties each XML to the
             ' PDF and cancellation file saved with the same number.
             For j = 0 To interA - 1
                 ProgressBar1.Value = j
-                idv = ListBox1.Items(j).ToString.Trim
-                temp2.DownloadFile(idv, dir & "\" & j & ".xml")
+                url = ListBox1.Items(j).ToString.Trim
+                client.DownloadFile(url, dir & "\" & j & ".xml")
                 ' Only the amounts, description and state are reset per invoice. Other fields such
                 ' as uuid, fecha or rfcr keep the previous invoice's value when an element or
                 ' attribute is missing.
@@ -192,7 +192,7 @@ Partial Public Class Form1
                 retimporte2 = 0
                 retimporte = 0
                 concepto = ""
-                exNombre = ""
+                descripciones = ""
                 cancelado = "VIGENTE"
                 Dim reader As New XmlTextReader(dir & "\" & j & ".xml")
 
@@ -202,7 +202,7 @@ Partial Public Class Form1
                 reader.XmlResolver = Nothing
                 ' The array holds 21 lines, indices 0 to 20. From the 22nd cfdi:Concepto on, each
                 ' one is written into slot 20. Unused slots stay Nothing and print as blank lines.
-                Dim totalLandas(20) As String
+                Dim lineasConcepto(20) As String
                 Dim tot As Integer = 0
                 While (reader.Read())
                     Dim nodeType As XmlNodeType = reader.NodeType
@@ -329,9 +329,9 @@ Partial Public Class Form1
                                 concepto = concepto & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
                                 reader.MoveToAttribute("descripcion")
                                 concepto = concepto & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
-                                ' reader is still on "descripcion" here, so exNombre gathers every
+                                ' reader is still on "descripcion" here, so descripciones gathers every
                                 ' description for the summary's DESCRIPCION column.
-                                exNombre = exNombre & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
+                                descripciones = descripciones & " " & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
                                 reader.MoveToAttribute("valorUnitario")
                                 concepto = Strings.Left(concepto & StrDup(69, " "), 69) & Strings.Right(StrDup(11, " ") & Replace(reader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " "), 11)
                                 reader.MoveToAttribute("importe")
@@ -339,7 +339,7 @@ Partial Public Class Form1
                                 If tot > 20 Then
                                     tot = 20
                                 End If
-                                totalLandas(tot) = concepto
+                                lineasConcepto(tot) = concepto
                                 tot = tot + 1
                                 concepto = ""
                             End If
@@ -417,8 +417,8 @@ Partial Public Class Form1
                 Else
                     Dim pdf As New PdfSharp.Pdf.PdfDocument()
                     pdf.Info.Title = uuid
-                    Dim pdfdoc As PdfPage = pdf.AddPage()
-                    Dim dibujo As XGraphics = XGraphics.FromPdfPage(pdfdoc)
+                    Dim pagina As PdfPage = pdf.AddPage()
+                    Dim dibujo As XGraphics = XGraphics.FromPdfPage(pagina)
                     Dim disenio As XTextFormatter = New XTextFormatter(dibujo)
                     Dim fuente As XFont = New XFont("Verdana", 9, XFontStyle.Bold)
                     Dim fuente2 As XFont = New XFont("Verdana", 9, XFontStyle.Regular)
@@ -427,62 +427,62 @@ Partial Public Class Form1
 
                     ' Coordinates are in points from the page's top-left corner. XTextFormatter
                     ' wraps text inside the given rectangle.
-                    disenio.DrawString("FOLIO FISCAL:" & uuid, fuente, XBrushes.Black, New XRect(25, 25, pdfdoc.Width.Point, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("No de Serie del CSD: " & noCertificado2, fuente2, XBrushes.Black, New XRect(25, 43, pdfdoc.Width.Point, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Lugar, Fecha y hora de emisión: " & lugara & " " & fecha, fuente2, XBrushes.Black, New XRect(25, 53, pdfdoc.Width.Point, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Efecto del Comprobante: " & tipoCFDI, fuente2, XBrushes.Black, New XRect(25, 63, pdfdoc.Width.Point, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Folio y Serie: " & folio2 & " " & serie2, fuente2, XBrushes.Black, New XRect(25, 73, pdfdoc.Width.Point, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString(" Emisor:", fuente2, XBrushes.Black, New XRect(25, 105, pdfdoc.Width.Point, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString(rfce, fuente, XBrushes.Black, New XRect(25, 115, pdfdoc.Width.Point, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString(nombre, fuente, XBrushes.Black, New XRect(25, 125, pdfdoc.Width.Point, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString(" Receptor:", fuente2, XBrushes.Black, New XRect(25, 145, pdfdoc.Width.Point, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString(rfcr, fuente, XBrushes.Black, New XRect(25, 155, pdfdoc.Width.Point, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString(nombrec, fuente, XBrushes.Black, New XRect(25, 165, pdfdoc.Width.Point, pdfdoc.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("FOLIO FISCAL:" & uuid, fuente, XBrushes.Black, New XRect(25, 25, pagina.Width.Point, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("No de Serie del CSD: " & noCertificado2, fuente2, XBrushes.Black, New XRect(25, 43, pagina.Width.Point, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Lugar, Fecha y hora de emisión: " & lugara & " " & fecha, fuente2, XBrushes.Black, New XRect(25, 53, pagina.Width.Point, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Efecto del Comprobante: " & tipoCFDI, fuente2, XBrushes.Black, New XRect(25, 63, pagina.Width.Point, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Folio y Serie: " & folio2 & " " & serie2, fuente2, XBrushes.Black, New XRect(25, 73, pagina.Width.Point, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(" Emisor:", fuente2, XBrushes.Black, New XRect(25, 105, pagina.Width.Point, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(rfce, fuente, XBrushes.Black, New XRect(25, 115, pagina.Width.Point, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(nombre, fuente, XBrushes.Black, New XRect(25, 125, pagina.Width.Point, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(" Receptor:", fuente2, XBrushes.Black, New XRect(25, 145, pagina.Width.Point, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(rfcr, fuente, XBrushes.Black, New XRect(25, 155, pagina.Width.Point, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(nombrec, fuente, XBrushes.Black, New XRect(25, 165, pagina.Width.Point, pagina.Height.Point), XStringFormats.TopLeft)
                     dibujo.DrawString("DESCRIPCIÓN", fuente, XBrushes.Black, New XRect(0, 190, 612, 190), XStringFormats.TopCenter)
                     ' Lines are spaced 10 points apart starting at y = 210. All 21 slots end by y
                     ' = 410, inside the box drawn from 205 to 505.
-                    For dessalto = 0 To totalLandas.GetUpperBound(0)
-                        disenio.DrawString(totalLandas(dessalto), fuente3, XBrushes.Black, New XRect(25, dessalto * 10 + 210, pdfdoc.Width.Point - 75, pdfdoc.Height.Point), XStringFormats.TopLeft)
+                    For dessalto = 0 To lineasConcepto.GetUpperBound(0)
+                        disenio.DrawString(lineasConcepto(dessalto), fuente3, XBrushes.Black, New XRect(25, dessalto * 10 + 210, pagina.Width.Point - 75, pagina.Height.Point), XStringFormats.TopLeft)
                     Next
                     ' The amounts are right-aligned against x = 25 + width - 80. Labels at x = 350
                     ' and the payment details at x = 25 share the same rows, 530 to 610.
                     disenio.Alignment = XParagraphAlignment.Right
-                    disenio.DrawString(FormatNumber(subtotal, 2), fuente, XBrushes.Black, New XRect(25, 530, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString(FormatNumber(trasimporte, 2), fuente, XBrushes.Black, New XRect(25, 540, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString(FormatNumber(iepsimporte, 2), fuente, XBrushes.Black, New XRect(25, 570, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString(FormatNumber(retimporte2, 2), fuente, XBrushes.Black, New XRect(25, 580, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString(FormatNumber(retimporte, 2), fuente, XBrushes.Black, New XRect(25, 590, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString(FormatCurrency(total, 2), fuente, XBrushes.Black, New XRect(25, 610, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(FormatNumber(subtotal, 2), fuente, XBrushes.Black, New XRect(25, 530, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(FormatNumber(trasimporte, 2), fuente, XBrushes.Black, New XRect(25, 540, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(FormatNumber(iepsimporte, 2), fuente, XBrushes.Black, New XRect(25, 570, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(FormatNumber(retimporte2, 2), fuente, XBrushes.Black, New XRect(25, 580, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(FormatNumber(retimporte, 2), fuente, XBrushes.Black, New XRect(25, 590, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(FormatCurrency(total, 2), fuente, XBrushes.Black, New XRect(25, 610, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
                     disenio.Alignment = XParagraphAlignment.Left
-                    disenio.DrawString("SUB Total", fuente, XBrushes.Black, New XRect(350, 530, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Importe IVA", fuente, XBrushes.Black, New XRect(350, 540, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Importe IEPS", fuente, XBrushes.Black, New XRect(350, 570, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Importe IVA Retenido", fuente, XBrushes.Black, New XRect(350, 580, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Importe ISR Retenido", fuente, XBrushes.Black, New XRect(350, 590, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Total", fuente, XBrushes.Black, New XRect(350, 610, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("SUB Total", fuente, XBrushes.Black, New XRect(350, 530, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Importe IVA", fuente, XBrushes.Black, New XRect(350, 540, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Importe IEPS", fuente, XBrushes.Black, New XRect(350, 570, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Importe IVA Retenido", fuente, XBrushes.Black, New XRect(350, 580, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Importe ISR Retenido", fuente, XBrushes.Black, New XRect(350, 590, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Total", fuente, XBrushes.Black, New XRect(350, 610, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
                     disenio.Alignment = XParagraphAlignment.Left
-                    disenio.DrawString("Moneda: " & Moneda2, fuente, XBrushes.Black, New XRect(25, 530, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Tipo de cambio: " & TipoCambio2, fuente, XBrushes.Black, New XRect(25, 540, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Condiciones de pago: " & CondicionesDePago, fuente, XBrushes.Black, New XRect(25, 570, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Forma de Pago: " & Formadepago, fuente, XBrushes.Black, New XRect(25, 580, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Método de Pago: " & MetodoDePago, fuente, XBrushes.Black, New XRect(25, 590, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Número de Cuenta: " & NumCtaPago, fuente, XBrushes.Black, New XRect(25, 610, pdfdoc.Width.Point - 80, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Sello digital del CFDI: ", fuente, XBrushes.Black, New XRect(25, 640, 500, pdfdoc.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Moneda: " & Moneda2, fuente, XBrushes.Black, New XRect(25, 530, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Tipo de cambio: " & TipoCambio2, fuente, XBrushes.Black, New XRect(25, 540, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Condiciones de pago: " & CondicionesDePago, fuente, XBrushes.Black, New XRect(25, 570, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Forma de Pago: " & Formadepago, fuente, XBrushes.Black, New XRect(25, 580, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Método de Pago: " & MetodoDePago, fuente, XBrushes.Black, New XRect(25, 590, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Número de Cuenta: " & NumCtaPago, fuente, XBrushes.Black, New XRect(25, 610, pagina.Width.Point - 80, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Sello digital del CFDI: ", fuente, XBrushes.Black, New XRect(25, 640, 500, pagina.Height.Point), XStringFormats.TopLeft)
                     ' XTextFormatter breaks lines only at spaces, so the seal gets a space after
                     ' characters 92 and 184 to let it wrap. A 344-character seal becomes chunks of
                     ' 92, 92 and 160.
                     selloCFD = Mid(selloCFD, 1, 92) & " " & Mid(selloCFD, 93, 92) & " " & Mid(selloCFD, 185)
-                    disenio.DrawString(selloCFD, fuente2, XBrushes.Black, New XRect(25, 650, pdfdoc.Width.Point - 75, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Sello del SAT:", fuente, XBrushes.Black, New XRect(25, 680, pdfdoc.Width.Point - 75, pdfdoc.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(selloCFD, fuente2, XBrushes.Black, New XRect(25, 650, pagina.Width.Point - 75, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Sello del SAT:", fuente, XBrushes.Black, New XRect(25, 680, pagina.Width.Point - 75, pagina.Height.Point), XStringFormats.TopLeft)
                     selloSAT = Mid(selloSAT, 1, 92) & " " & Mid(selloSAT, 93, 92) & " " & Mid(selloSAT, 185)
-                    disenio.DrawString(selloSAT, fuente2, XBrushes.Black, New XRect(25, 690, pdfdoc.Width.Point - 75, pdfdoc.Height.Point), XStringFormats.TopLeft)
-                    disenio.DrawString("Cadena Original del complemento de certificación digital del SAT", fuente, XBrushes.Black, New XRect(25, 720, pdfdoc.Width.Point - 75, pdfdoc.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(selloSAT, fuente2, XBrushes.Black, New XRect(25, 690, pagina.Width.Point - 75, pagina.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString("Cadena Original del complemento de certificación digital del SAT", fuente, XBrushes.Black, New XRect(25, 720, pagina.Width.Point - 75, pagina.Height.Point), XStringFormats.TopLeft)
                     ' selloSAT is reused to hold the "||...||" chain built from the stamp fields
                     ' before the same chunking is applied. The seal goes in without the spaces
                     ' added above for wrapping.
                     selloSAT = "||" & versionCFD & "|" & uuid & "|" & UUIDfecha & "|" & Replace(selloCFD, " ", "") & "|" & noCertificadoSAT & "||"
                     selloSAT = Mid(selloSAT, 1, 92) & " " & Mid(selloSAT, 93, 92) & " " & Mid(selloSAT, 185)
-                    disenio.DrawString(selloSAT, fuente2, XBrushes.Black, New XRect(25, 730, pdfdoc.Width.Point - 75, pdfdoc.Height.Point), XStringFormats.TopLeft)
+                    disenio.DrawString(selloSAT, fuente2, XBrushes.Black, New XRect(25, 730, pagina.Width.Point - 75, pagina.Height.Point), XStringFormats.TopLeft)
                     dibujo.DrawString("No de Serie del Certificado del SAT:" & noCertificadoSAT, fuente, XBrushes.Black, New XRect(0, 780, 612, 780), XStringFormats.TopCenter)
                     dibujo.DrawString("Fecha y hora de certificación:" & UUIDfecha, fuente, XBrushes.Black, New XRect(0, 800, 612, 800), XStringFormats.TopCenter)
                     dibujo.DrawString("Este documento es una representación impresa de un CFDI", fuente2, XBrushes.Black, New XRect(0, 820, 612, 820), XStringFormats.TopCenter)
@@ -509,7 +509,7 @@ Partial Public Class Form1
 
                 ' For "egreso" rows a minus sign is put in front of each amount in the CSV, so
                 ' "100.00" becomes "-100.00". The Excel rows below get the unsigned values.
-                If tipoCFDI = "egreso" Then textalmacen.WriteLine(uuid & "," & serie2 & " " & folio2 & "," & fecha & "," & tipoCFDI & "," & cancelado & "," & rfce & "," & nombre & "," & direccion & "," & rfcr & "," & nombrec & "," & exNombre & ",-" & subtotal & ",-" & trasimporte & ",-" & iepsimporte & ",-" & retimporte2 & ",-" & retimporte & ",-" & total & "," & CondicionesDePago & "," & MetodoDePago & "," & Moneda2 & "," & TipoCambio2) Else textalmacen.WriteLine(uuid & "," & serie2 & " " & folio2 & "," & fecha & "," & tipoCFDI & "," & cancelado & "," & rfce & "," & nombre & "," & direccion & "," & rfcr & "," & nombrec & "," & exNombre & "," & subtotal & "," & trasimporte & "," & iepsimporte & "," & retimporte2 & "," & retimporte & "," & total & "," & CondicionesDePago & "," & MetodoDePago & "," & Moneda2 & "," & TipoCambio2)
+                If tipoCFDI = "egreso" Then textalmacen.WriteLine(uuid & "," & serie2 & " " & folio2 & "," & fecha & "," & tipoCFDI & "," & cancelado & "," & rfce & "," & nombre & "," & direccion & "," & rfcr & "," & nombrec & "," & descripciones & ",-" & subtotal & ",-" & trasimporte & ",-" & iepsimporte & ",-" & retimporte2 & ",-" & retimporte & ",-" & total & "," & CondicionesDePago & "," & MetodoDePago & "," & Moneda2 & "," & TipoCambio2) Else textalmacen.WriteLine(uuid & "," & serie2 & " " & folio2 & "," & fecha & "," & tipoCFDI & "," & cancelado & "," & rfce & "," & nombre & "," & direccion & "," & rfcr & "," & nombrec & "," & descripciones & "," & subtotal & "," & trasimporte & "," & iepsimporte & "," & retimporte2 & "," & retimporte & "," & total & "," & CondicionesDePago & "," & MetodoDePago & "," & Moneda2 & "," & TipoCambio2)
                 ' Row j + 3 keeps the sheet aligned with the header in row 1 and the empty row 2.
                 objBooks.Sheets(1).cells(j + 3, 1) = uuid
                 objBooks.Sheets(1).cells(j + 3, 2) = serie2 & " " & folio2
@@ -521,7 +521,7 @@ Partial Public Class Form1
                 objBooks.Sheets(1).cells(j + 3, 8) = direccion
                 objBooks.Sheets(1).cells(j + 3, 9) = rfcr
                 objBooks.Sheets(1).cells(j + 3, 10) = nombrec
-                objBooks.Sheets(1).cells(j + 3, 11) = exNombre
+                objBooks.Sheets(1).cells(j + 3, 11) = descripciones
                 objBooks.Sheets(1).cells(j + 3, 12) = subtotal
                 objBooks.Sheets(1).cells(j + 3, 13) = trasimporte
                 objBooks.Sheets(1).cells(j + 3, 14) = iepsimporte
@@ -534,7 +534,7 @@ Partial Public Class Form1
                 objBooks.Sheets(1).cells(j + 3, 21) = TipoCambio2
             Next
 
-            temp2.Dispose()
+            client.Dispose()
             ' This runs only when exactly 500 invoices were processed.
             If interA = 500 Then
                 nuevaconsulta()
