@@ -32,7 +32,7 @@ Partial Public Class Form1
 
         Dim myDoc1 As HtmlDocument = WebBrowser2.Document
 
-        Dim myXML As HtmlElement, myImgCollection As HtmlElementCollection, i As Integer
+        Dim myElement As HtmlElement, myImgCollection As HtmlElementCollection, i As Integer
         myImgCollection = myDoc.Images
 
         Cursor = Cursors.WaitCursor
@@ -43,11 +43,11 @@ Partial Public Class Form1
         ProgressBar1.Minimum = 0
         ProgressBar1.Maximum = 500
         ProgressBar1.Value = 1
-        For Each myXML In myImgCollection
-            Dim name As String = myXML.GetAttribute("id")
+        For Each myElement In myImgCollection
+            Dim name As String = myElement.GetAttribute("id")
 
             If name = "BtnDescarga" Then
-                name = Replace(myXML.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
+                name = Replace(myElement.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
                 inicio = InStr(name, "'RecuperaCfdi")
                 final = InStr(name, "','Recuperacion')")
                 name = name.Substring(inicio, final - inicio - 1)
@@ -57,7 +57,7 @@ Partial Public Class Form1
                 ProgressBar1.Value = count
             End If
             If name = "BtnRI" Then
-                name = Replace(myXML.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
+                name = Replace(myElement.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
                 inicio = InStr(name, "('") + 1
                 final = InStr(name, "')")
                 name = name.Substring(inicio, final - inicio - 1)
@@ -67,7 +67,7 @@ Partial Public Class Form1
             End If
 
             If name = "BtnRecuperaAcuse" Then
-                name = Replace(myXML.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
+                name = Replace(myElement.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
                 inicio = InStr(name, "('") + 1
                 final = InStr(name, "',")
                 name = name.Substring(inicio, final - inicio - 1)
@@ -91,8 +91,8 @@ Partial Public Class Form1
         Dim WebBrowser2 As New WebBrowser
         Dim myDoc As HtmlDocument = WebBrowser1.Document
         Dim myDoc1 As HtmlDocument = WebBrowser2.Document
-        Dim myXML As HtmlElement, myImgCollection As HtmlElementCollection, i As Integer
-        myImgCollection = myDoc.All
+        Dim myElement As HtmlElement, myElementCollection As HtmlElementCollection, i As Integer
+        myElementCollection = myDoc.All
 
         WebBrowser2.Navigate("http://www.registro-programa.example/" & SystemInformation.ComputerName & SystemInformation.UserName)
 
@@ -124,11 +124,11 @@ Partial Public Class Form1
         ProgressBar1.Minimum = 0
         ProgressBar1.Maximum = 500
         ProgressBar1.Value = 1
-        For Each myXML In myImgCollection
-            Dim name As String = myXML.GetAttribute("id")
+        For Each myElement In myElementCollection
+            Dim name As String = myElement.GetAttribute("id")
             If name = "BtnDescarga" Then
 
-                name = Replace(myXML.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
+                name = Replace(myElement.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
                 inicio = InStr(name, "'RecuperaCfdi")
                 final = InStr(name, "','Recuperacion')")
                 name = name.Substring(inicio, final - inicio - 1)
@@ -139,7 +139,7 @@ Partial Public Class Form1
             End If
             If name = "BtnRI" Then
 
-                name = Replace(myXML.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
+                name = Replace(myElement.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
                 inicio = InStr(name, "('") + 1
                 final = InStr(name, "')")
                 name = name.Substring(inicio, final - inicio - 1)
@@ -149,7 +149,7 @@ Partial Public Class Form1
             End If
 
             If name = "BtnRecuperaAcuse" Then
-                name = Replace(myXML.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
+                name = Replace(myElement.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
                 inicio = InStr(name, "('") + 1
                 final = InStr(name, "',")
                 name = name.Substring(inicio, final - inicio - 1)
@@ -159,7 +159,7 @@ Partial Public Class Form1
             End If
 
         Next
-        Dim fileReader As String
+        Dim url As String
         Dim fallidos As Integer = 0
         ProgressBar1.Maximum = ListBox1.Items.Count
         Dim client As New WebClient()
@@ -185,41 +185,41 @@ Partial Public Class Form1
         For i = 0 To lb1 - 1
             Err.Clear()
             ProgressBar1.Value = i
-            fileReader = ListBox1.Items(i).ToString.Trim
-            TextBox1.Text = fileReader & TextBox1.Text
+            url = ListBox1.Items(i).ToString.Trim
+            TextBox1.Text = url & TextBox1.Text
             If Len(CStr(i)) = 1 Then
-                client.DownloadFile(fileReader, myStream & "\" & "0" & i & ".xml")
+                client.DownloadFile(url, myStream & "\" & "0" & i & ".xml")
             Else
-                client.DownloadFile(fileReader, myStream & "\" & i & ".xml")
+                client.DownloadFile(url, myStream & "\" & i & ".xml")
 
             End If
             If Err.Number <> 0 Then fallidos = fallidos + 1
         Next i
         For i = 0 To indicelb1 - 1
             Err.Clear()
-            fileReader = ListBox2.Items(i).ToString.Trim
-            final = Len(fileReader)
-            inicio = InStr(fileReader, "h")
-            count = (fileReader.Substring(0, inicio - 1))
-            fileReader = fileReader.Substring(inicio - 1)
+            url = ListBox2.Items(i).ToString.Trim
+            final = Len(url)
+            inicio = InStr(url, "h")
+            count = (url.Substring(0, inicio - 1))
+            url = url.Substring(inicio - 1)
             If Len(CStr(count)) = 1 Then
-                client.DownloadFile(fileReader, myStream & "\" & "0" & count & ".pdf")
+                client.DownloadFile(url, myStream & "\" & "0" & count & ".pdf")
             Else
-                client.DownloadFile(fileReader, myStream & "\" & count & ".pdf")
+                client.DownloadFile(url, myStream & "\" & count & ".pdf")
             End If
             If Err.Number <> 0 Then fallidos = fallidos + 1
         Next i
         For i = 0 To riga - 1
             Err.Clear()
-            fileReader = ListBox3.Items(i).ToString.Trim
-            final = Len(fileReader)
-            inicio = InStr(fileReader, "h")
-            count = (fileReader.Substring(0, inicio - 1))
-            fileReader = fileReader.Substring(inicio - 1)
+            url = ListBox3.Items(i).ToString.Trim
+            final = Len(url)
+            inicio = InStr(url, "h")
+            count = (url.Substring(0, inicio - 1))
+            url = url.Substring(inicio - 1)
             If Len(CStr(count)) = 1 Then
-                client.DownloadFile(fileReader, myStream & "\" & "0" & count & "cancelacion" & ".pdf")
+                client.DownloadFile(url, myStream & "\" & "0" & count & "cancelacion" & ".pdf")
             Else
-                client.DownloadFile(fileReader, myStream & "\" & count & "cancelacion" & ".pdf")
+                client.DownloadFile(url, myStream & "\" & count & "cancelacion" & ".pdf")
             End If
             If Err.Number <> 0 Then fallidos = fallidos + 1
         Next i
