@@ -250,15 +250,15 @@ Partial Public Class Form1
         xlWorkBook.Sheets(8).cells(1, 24) = "Importe"
 
 
-        Dim IO As System.IO.StreamWriter
+        Dim textalmacen As System.IO.StreamWriter
         ' The file is opened in append mode, so running again on the same folder adds another
         ' header block and another set of rows instead of replacing the file.
-        IO = My.Computer.FileSystem.OpenTextFileWriter(myStream & "\" & RFCCONT & "Hoja de Datos.CSV", True)
-        IO.WriteLine("soporte@correo.example Sus Archivos XML se guardaron en " & myStream)
+        textalmacen = My.Computer.FileSystem.OpenTextFileWriter(myStream & "\" & RFCCONT & "Hoja de Datos.CSV", True)
+        textalmacen.WriteLine("soporte@correo.example Sus Archivos XML se guardaron en " & myStream)
         ' This header has no DESCUENTO column, and its eighth column is the branch address alone.
         ' The rows below follow this layout, so CSV columns differ from the sheet columns at
         ' column 8 and from column 13 on.
-        IO.WriteLine("UUID,FOLIO,FECHA,TIPO CFDI,ESTADO,RFC EMISOR,NOMBRE EMISOR,SUCURSAL,RFC RECEPTOR,NOMBRE RECEPTOR,DESCRIPCION,SUBTOTAL,IVA,IEPS,IVA RETENIDO,ISR RETENIDO,ISH/IMPLOC,TOTAL,FormaDePago,Método de pago,Moneda,Tipo de Cambio")
+        textalmacen.WriteLine("UUID,FOLIO,FECHA,TIPO CFDI,ESTADO,RFC EMISOR,NOMBRE EMISOR,SUCURSAL,RFC RECEPTOR,NOMBRE RECEPTOR,DESCRIPCION,SUBTOTAL,IVA,IEPS,IVA RETENIDO,ISR RETENIDO,ISH/IMPLOC,TOTAL,FormaDePago,Método de pago,Moneda,Tipo de Cambio")
 
         fila1 = 1
         fila2 = 1
@@ -1103,9 +1103,9 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
             If tipoDeComprobante = "E" Then
                 ' For type E the CSV amounts get a "-" text prefix rather than arithmetic
                 ' negation: SUBtotal "100.00" is written as "-100.00".
-                IO.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & ",-" & SUBtotal & ",-" & importeiva & ",-" & importeIEPS & ",-" & importeivaretenido & ",-" & importeisrretenido & ",-" & ISH & ",-" & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
+                textalmacen.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & ",-" & SUBtotal & ",-" & importeiva & ",-" & importeIEPS & ",-" & importeivaretenido & ",-" & importeisrretenido & ",-" & ISH & ",-" & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
             Else
-                IO.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & "," & SUBtotal & "," & importeiva & "," & importeIEPS & "," & importeivaretenido & "," & importeisrretenido & "," & ISH & "," & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
+                textalmacen.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & "," & SUBtotal & "," & importeiva & "," & importeIEPS & "," & importeivaretenido & "," & importeisrretenido & "," & ISH & "," & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
             End If
 
             ' And binds tighter than Or, so this reads as (PUE and not payroll) or any type P
@@ -1146,9 +1146,9 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                 xlWorkBook.Sheets(2).cells(fila2 + 3, 22) = moneda
                 xlWorkBook.Sheets(2).cells(fila2 + 3, 23) = tipocambio
                 If tipoDeComprobante = "E" Then
-                    IO.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & ",-" & SUBtotal & ",-" & importeiva & ",-" & importeIEPS & ",-" & importeivaretenido & ",-" & importeisrretenido & ",-" & ISH & ",-" & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
+                    textalmacen.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & ",-" & SUBtotal & ",-" & importeiva & ",-" & importeIEPS & ",-" & importeivaretenido & ",-" & importeisrretenido & ",-" & ISH & ",-" & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
                 Else
-                    IO.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & "," & SUBtotal & "," & importeiva & "," & importeIEPS & "," & importeivaretenido & "," & importeisrretenido & "," & ISH & "," & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
+                    textalmacen.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & "," & SUBtotal & "," & importeiva & "," & importeIEPS & "," & importeivaretenido & "," & importeisrretenido & "," & ISH & "," & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
                 End If
                 fila2 = fila2 + 1
             End If
@@ -1189,9 +1189,9 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                 xlWorkBook.Sheets(3).cells(fila3 + 3, 22) = moneda
                 xlWorkBook.Sheets(3).cells(fila3 + 3, 23) = tipocambio
                 If tipoDeComprobante = "E" Then
-                    IO.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & ",-" & SUBtotal & ",-" & importeiva & ",-" & importeIEPS & ",-" & importeivaretenido & ",-" & importeisrretenido & ",-" & ISH & ",-" & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
+                    textalmacen.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & ",-" & SUBtotal & ",-" & importeiva & ",-" & importeIEPS & ",-" & importeivaretenido & ",-" & importeisrretenido & ",-" & ISH & ",-" & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
                 Else
-                    IO.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & "," & SUBtotal & "," & importeiva & "," & importeIEPS & "," & importeivaretenido & "," & importeisrretenido & "," & ISH & "," & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
+                    textalmacen.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & "," & SUBtotal & "," & importeiva & "," & importeIEPS & "," & importeivaretenido & "," & importeisrretenido & "," & ISH & "," & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
                 End If
                 fila3 = fila3 + 1
             End If
@@ -1234,9 +1234,9 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                 xlWorkBook.Sheets(4).cells(fila4 + 3, 22) = moneda
                 xlWorkBook.Sheets(4).cells(fila4 + 3, 23) = tipocambio
                 If tipoDeComprobante = "E" Then
-                    IO.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & ",-" & SUBtotal & ",-" & importeiva & ",-" & importeIEPS & ",-" & importeivaretenido & ",-" & importeisrretenido & ",-" & ISH & ",-" & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
+                    textalmacen.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & ",-" & SUBtotal & ",-" & importeiva & ",-" & importeIEPS & ",-" & importeivaretenido & ",-" & importeisrretenido & ",-" & ISH & ",-" & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
                 Else
-                    IO.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & "," & SUBtotal & "," & importeiva & "," & importeIEPS & "," & importeivaretenido & "," & importeisrretenido & "," & ISH & "," & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
+                    textalmacen.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & "," & SUBtotal & "," & importeiva & "," & importeIEPS & "," & importeivaretenido & "," & importeisrretenido & "," & ISH & "," & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
 
                 End If
                 fila4 = fila4 + 1
@@ -1268,9 +1268,9 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                 xlWorkBook.Sheets(6).cells(fila6 + 3, 20) = MonedaDR
                 xlWorkBook.Sheets(6).cells(fila6 + 3, 21) = IdDocumento
                 If tipoDeComprobante = "E" Then
-                    IO.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & ",-" & SUBtotal & ",-" & importeiva & ",-" & importeIEPS & ",-" & importeivaretenido & ",-" & importeisrretenido & ",-" & ISH & ",-" & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
+                    textalmacen.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & ",-" & SUBtotal & ",-" & importeiva & ",-" & importeIEPS & ",-" & importeivaretenido & ",-" & importeisrretenido & ",-" & ISH & ",-" & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
                 Else
-                    IO.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & "," & SUBtotal & "," & importeiva & "," & importeIEPS & "," & importeivaretenido & "," & importeisrretenido & "," & ISH & "," & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
+                    textalmacen.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & "," & SUBtotal & "," & importeiva & "," & importeIEPS & "," & importeivaretenido & "," & importeisrretenido & "," & ISH & "," & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
 
                 End If
 
@@ -1309,9 +1309,9 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                 xlWorkBook.Sheets(5).cells(fila5 + 3, 22) = moneda
                 xlWorkBook.Sheets(5).cells(fila5 + 3, 23) = tipocambio
                 If tipoDeComprobante = "E" Then
-                    IO.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & ",-" & SUBtotal & ",-" & importeiva & ",-" & importeIEPS & ",-" & importeivaretenido & ",-" & importeisrretenido & ",-" & ISH & ",-" & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
+                    textalmacen.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & ",-" & SUBtotal & ",-" & importeiva & ",-" & importeIEPS & ",-" & importeivaretenido & ",-" & importeisrretenido & ",-" & ISH & ",-" & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
                 Else
-                    IO.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & "," & SUBtotal & "," & importeiva & "," & importeIEPS & "," & importeivaretenido & "," & importeisrretenido & "," & ISH & "," & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
+                    textalmacen.WriteLine(uuid & "," & serie & " " & folio & "," & xmlfecha & "," & tipoDeComprobante & "," & ESTADO & "," & rfcemisor & "," & nombreemisor & "," & sucursal & "," & rfcreceptor & "," & nombrereceptor & "," & descripcion2 & "," & SUBtotal & "," & importeiva & "," & importeIEPS & "," & importeivaretenido & "," & importeisrretenido & "," & ISH & "," & total & "," & forpago & "," & metpago & "," & moneda & "," & tipocambio)
                 End If
                 ' fila5 and fila6 advance only here and together, so the PAGO and COMPLEMENTO DE
                 ' PAGO sheets keep matching row numbers for the same receipt.
@@ -1572,7 +1572,7 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
         Process.Start(myStream & "\" & RFCCONT & " " & Mid(xmlfecha, 1, 7) & ".xlsx")
         ProgressBar1.Visible = False
         ' Closing flushes the buffered CSV lines; until then the file on disk may lack rows.
-        IO.Close()
+        textalmacen.Close()
         Process.Start(myStream & "\" & RFCCONT & "Hoja de Datos.CSV")
     End Sub
 
