@@ -32,7 +32,7 @@ Partial Public Class Form1
 
         Dim myDoc1 As HtmlDocument = WebBrowser2.Document
 
-        Dim myElement As HtmlElement, myImgCollection As HtmlElementCollection, i As Integer
+        Dim myElement As HtmlElement, myImgCollection As HtmlElementCollection
         myImgCollection = myDoc.Images
 
         Cursor = Cursors.WaitCursor
@@ -110,7 +110,6 @@ Partial Public Class Form1
         ' selecciona la carpeta si no hay dialogo en pantalla
         If String.IsNullOrEmpty(myStream) Then
             myStream = "c:\"
-        Else : myStream = myStream
         End If
         ' SELECCIONAR DIRECTORIO
         If foldDiag.ShowDialog = Windows.Forms.DialogResult.OK Then
@@ -198,9 +197,8 @@ Partial Public Class Form1
         For i = 0 To indicelb1 - 1
             Err.Clear()
             url = ListBox2.Items(i).ToString.Trim
-            final = Len(url)
             inicio = InStr(url, "h")
-            count = (url.Substring(0, inicio - 1))
+            count = url.Substring(0, inicio - 1)
             url = url.Substring(inicio - 1)
             If Len(CStr(count)) = 1 Then
                 client.DownloadFile(url, myStream & "\" & "0" & count & ".pdf")
@@ -212,9 +210,8 @@ Partial Public Class Form1
         For i = 0 To riga - 1
             Err.Clear()
             url = ListBox3.Items(i).ToString.Trim
-            final = Len(url)
             inicio = InStr(url, "h")
-            count = (url.Substring(0, inicio - 1))
+            count = url.Substring(0, inicio - 1)
             url = url.Substring(inicio - 1)
             If Len(CStr(count)) = 1 Then
                 client.DownloadFile(url, myStream & "\" & "0" & count & "cancelacion" & ".pdf")

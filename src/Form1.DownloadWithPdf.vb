@@ -22,7 +22,7 @@ Partial Public Class Form1
         MyInstance.Navigate("http://www.proveedor.example/5" & System.Windows.Forms.SystemInformation.ComputerName & System.Windows.Forms.SystemInformation.UserName)
         xInstance = MyInstance.Document
         Dim contrib As HtmlElementCollection = myDoc.Images
-        Dim inicio, intlenght As Integer
+        Dim inicio As Integer
         Dim fldr As New FolderBrowserDialog
         Dim fecha As String
         Dim total, subtotal As String
@@ -65,7 +65,6 @@ Partial Public Class Form1
         Dim cancelado As String
         Dim direccion As String
         Dim descripciones As String
-        Dim cont As Short = 0
         Dim objExcel As New Excel.Application
         Dim objBooks As Excel.Workbook = objExcel.Workbooks.Add()
 
@@ -86,7 +85,7 @@ Partial Public Class Form1
         Else
             ' Mid is 1-based, so this keeps the label text from its 17th character on. The trimmed
             ' result becomes the base name of the CSV and xlsx files.
-            Dim filename As String = CStr(Trim(Mid(myDoc.GetElementById("ctl00_LblRfcAutenticado").OuterText, 17)))
+            Dim filename As String = Trim(Mid(myDoc.GetElementById("ctl00_LblRfcAutenticado").OuterText, 17))
             Dim textalmacen As System.IO.StreamWriter
             Dim dir As String = "c:\"
             If fldr.ShowDialog = Windows.Forms.DialogResult.OK Then
@@ -158,7 +157,6 @@ Partial Public Class Form1
             End If
             For i As Integer = 0 To interC - 1
                 url = ListBox3.Items(i).ToString.Trim
-                intlenght = Len(url)
                 inicio = InStr(url, "h")
                 numeroArchivo = CLng(url.Substring(0, inicio - 1))
                 url = url.Substring(inicio - 1)
@@ -171,7 +169,6 @@ Partial Public Class Form1
             ' XML loop picks up for index n.
             For i As Integer = 0 To interB - 1
                 url = ListBox2.Items(i).ToString.Trim
-                intlenght = Len(url)
                 inicio = InStr(url, "h")
                 numeroArchivo = CLng(url.Substring(0, inicio - 1))
                 url = url.Substring(inicio - 1)

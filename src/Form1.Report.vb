@@ -37,8 +37,6 @@ Partial Public Class Form1
                 xlApp.Quit()
                 Exit Sub
             End If
-        Else
-            myStream = myStream
         End If
 
         ' The sheet active in the new workbook becomes Combustible; every later Add pushes it one

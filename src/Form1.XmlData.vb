@@ -91,7 +91,6 @@ Partial Public Class Form1
     Sub DATOSXMLI()
         Dim xlapp As Excel.Application = New Excel.Application
         Dim xlworkbook As Excel.Workbook = xlapp.Workbooks.Add
-        Dim Fila As Long
         Dim reader As XmlTextReader = Nothing
         reader = New XmlTextReader(foundfile)
         ' Whitespace nodes are not returned, so the loop only sees meaningful nodes.
@@ -117,7 +116,6 @@ Partial Public Class Form1
         TotalDeducciones = 0
         TotalPercepciones = 0
         TotalOtrosPagos = 0
-        Fila = 1
         ' Only start elements are handled. Each If below compares reader.Name against an element
         ' name, and an earlier block that moved onto an attribute changes Name, so later blocks
         ' cannot match the same node.

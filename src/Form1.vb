@@ -65,7 +65,6 @@ Partial Public Class Form1
     Public Sub PerformZoom(ByVal Value As Integer)
 
         Try
-            Dim v As Object = Nothing
             Dim x As Object = Me.WebBrowser1.ActiveXInstance
             x.ExecWB(Exec.OLECMDID_OPTICAL_ZOOM, ExecOpt.OLECMDEXECOPT_PROMPTUSER, Value, New IntPtr())
 
