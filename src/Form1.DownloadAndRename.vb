@@ -47,7 +47,7 @@ Partial Public Class Form1
             Dim name As String = myElement.GetAttribute("id")
 
             If name = "BtnDescarga" Then
-                name = Replace(myElement.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
+                name = Replace(myElement.OuterHtml, ControlChars.Quote, "")   'reemplazo en el line todas las comillas dobles
                 inicio = InStr(name, "'RecuperaCfdi")
                 final = InStr(name, "','Recuperacion')")
                 name = name.Substring(inicio, final - inicio - 1)
@@ -57,7 +57,7 @@ Partial Public Class Form1
                 ProgressBar1.Value = count
             End If
             If name = "BtnRI" Then
-                name = Replace(myElement.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
+                name = Replace(myElement.OuterHtml, ControlChars.Quote, "")   'reemplazo en el line todas las comillas dobles
                 inicio = InStr(name, "('") + 1
                 final = InStr(name, "')")
                 name = name.Substring(inicio, final - inicio - 1)
@@ -67,7 +67,7 @@ Partial Public Class Form1
             End If
 
             If name = "BtnRecuperaAcuse" Then
-                name = Replace(myElement.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
+                name = Replace(myElement.OuterHtml, ControlChars.Quote, "")   'reemplazo en el line todas las comillas dobles
                 inicio = InStr(name, "('") + 1
                 final = InStr(name, "',")
                 name = name.Substring(inicio, final - inicio - 1)
@@ -127,7 +127,7 @@ Partial Public Class Form1
             Dim name As String = myElement.GetAttribute("id")
             If name = "BtnDescarga" Then
 
-                name = Replace(myElement.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
+                name = Replace(myElement.OuterHtml, ControlChars.Quote, "")   'reemplazo en el line todas las comillas dobles
                 inicio = InStr(name, "'RecuperaCfdi")
                 final = InStr(name, "','Recuperacion')")
                 name = name.Substring(inicio, final - inicio - 1)
@@ -138,7 +138,7 @@ Partial Public Class Form1
             End If
             If name = "BtnRI" Then
 
-                name = Replace(myElement.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
+                name = Replace(myElement.OuterHtml, ControlChars.Quote, "")   'reemplazo en el line todas las comillas dobles
                 inicio = InStr(name, "('") + 1
                 final = InStr(name, "')")
                 name = name.Substring(inicio, final - inicio - 1)
@@ -148,7 +148,7 @@ Partial Public Class Form1
             End If
 
             If name = "BtnRecuperaAcuse" Then
-                name = Replace(myElement.OuterHtml, Chr(34), "")   'reemplazo en el line todas las comillas dobles
+                name = Replace(myElement.OuterHtml, ControlChars.Quote, "")   'reemplazo en el line todas las comillas dobles
                 inicio = InStr(name, "('") + 1
                 final = InStr(name, "',")
                 name = name.Substring(inicio, final - inicio - 1)

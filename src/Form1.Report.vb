@@ -492,22 +492,22 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                             xmlreader.MoveToAttribute("calle")
                             ' Carriage returns and line feeds are stripped and commas turned into
                             ' spaces, so the branch address stays one field on one CSV line.
-                            sucursal = Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
+                            sucursal = Replace(xmlreader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
                             xmlreader.MoveToElement()
                             xmlreader.MoveToAttribute("noExterior")
-                            sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
+                            sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
                             xmlreader.MoveToElement()
                             xmlreader.MoveToAttribute("colonia")
-                            sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
+                            sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
                             xmlreader.MoveToElement()
                             xmlreader.MoveToAttribute("municipio")
-                            sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
+                            sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
                             xmlreader.MoveToElement()
                             xmlreader.MoveToAttribute("estado")
-                            sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
+                            sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
                             xmlreader.MoveToElement()
                             xmlreader.MoveToAttribute("codigoPostal")
-                            sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
+                            sucursal = sucursal & " " & Replace(xmlreader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
                         End If
 
                         If xmlreader.Name = "cfdi:Receptor" Then
@@ -529,14 +529,14 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
 
                             ' The concept text starts with the quantity, so the fixed-width line
                             ' reads quantity, description, unit value, amount.
-                            descripcion = descripcion & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
+                            descripcion = descripcion & " " & Replace(xmlreader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
                             xmlreader.MoveToAttribute("descripcion")
                             If xmlreader.MoveToAttribute("descripcion") = False Then
                                 descripcion = descripcion
                                 descripcion2 = descripcion2
                             Else
-                                descripcion = descripcion & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
-                                descripcion2 = descripcion2 & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
+                                descripcion = descripcion & " " & Replace(xmlreader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
+                                descripcion2 = descripcion2 & " " & Replace(xmlreader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
                             End If
                             ' A capitalized Descripcion goes into both, as the lowercase one does.
                             xmlreader.MoveToAttribute("Descripcion")
@@ -544,8 +544,8 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                                 descripcion = descripcion
                                 descripcion2 = descripcion2
                             Else
-                                descripcion = descripcion & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
-                                descripcion2 = descripcion2 & " " & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " ")
+                                descripcion = descripcion & " " & Replace(xmlreader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
+                                descripcion2 = descripcion2 & " " & Replace(xmlreader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " ")
                             End If
                             xmlreader.MoveToAttribute("valorUnitario")
                             xmlreader.MoveToAttribute("ValorUnitario")
@@ -555,12 +555,12 @@ myStream, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
                             ' 11, the amount right-aligned in 13. Example: " 2 Servicio" padded to
                             ' 69, then "    1500.00", then "      3000.00".
                             descripcion = Microsoft.VisualBasic.Left(descripcion & StrDup(69, " "), 69) &
-                                Microsoft.VisualBasic.Right(StrDup(11, " ") & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " "), 11)
+                                Microsoft.VisualBasic.Right(StrDup(11, " ") & Replace(xmlreader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " "), 11)
 
 
                             xmlreader.MoveToAttribute("importe")
                             xmlreader.MoveToAttribute("Importe")
-                            descripcion = descripcion & Microsoft.VisualBasic.Right(StrDup(13, " ") & Replace(xmlreader.Value.Replace(Chr(13), "").Replace(Chr(10), ""), ",", " "), 13)
+                            descripcion = descripcion & Microsoft.VisualBasic.Right(StrDup(13, " ") & Replace(xmlreader.Value.Replace(vbCr, "").Replace(vbLf, ""), ",", " "), 13)
 
                             ' CUERPO takes one line per concept with the index capped at 30.
                             ' CUERPO must therefore have an index 30, and every concept after the

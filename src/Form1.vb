@@ -32,7 +32,7 @@ Partial Public Class Form1
     End Enum
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        System.Net.ServicePointManager.SecurityProtocol = 3072
+        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         MsgBox("Este programa En su versión 5.2404 Se distribuye bajo Licencia de uso, sin garantia alguna o responsabilidad por su uso. Si te es de utilidad y/o deseas hacer algún comentario, mandar un email a soporte@servicios.example", MsgBoxStyle.Information, "Servicios Fiscales Ejemplo")
         If Format(Now, "MMyy") <> "0424" And Format(Now, "MMyy") <> "0524" And Format(Now, "MMyy") <> "0624" And Format(Now, "MMyy") <> "0724" And Format(Now, "MMyy") <> "0824" And Format(Now, "MMyy") <> "0924" And Format(Now, "MMyy") <> "1024" And Format(Now, "MMyy") <> "1124" And Format(Now, "MMyy") <> "1224" Then
             MsgBox("El programa tiene una nueva actualización por favor solicitala al email soporte@servicios.example", MsgBoxStyle.Information, "Servicios Fiscales Ejemplo")
@@ -42,7 +42,7 @@ Partial Public Class Form1
         Dim WebBrowserReg As New System.Windows.Forms.WebBrowser
         Dim WebBrowser As System.Windows.Forms.HtmlDocument
         WebBrowser = WebBrowser1.Document
-        System.Net.ServicePointManager.SecurityProtocol = 3072
+        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         WebBrowserReg.Navigate("http://www.servicios.example/" & SystemInformation.ComputerName & SystemInformation.UserName)
         Dim WebBrowserc As System.Windows.Forms.HtmlDocument
         WebBrowserc = WebBrowserReg.Document
@@ -82,7 +82,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        System.Net.ServicePointManager.SecurityProtocol = 3072
+        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         bajar()
         hoja()
         Rename()
@@ -103,7 +103,7 @@ Partial Public Class Form1
     End Function
 
     Private Sub WebBrowser1_DocumentCompleted(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Handles WebBrowser1.DocumentCompleted
-        System.Net.ServicePointManager.SecurityProtocol = 3072
+        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         My.Computer.Keyboard.SendKeys("^{+}", True)
     End Sub
 
