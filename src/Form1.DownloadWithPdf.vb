@@ -21,7 +21,7 @@ Partial Public Class Form1
         Dim xInstance As HtmlDocument
         MyInstance.Navigate("http://www.proveedor.example/5" & System.Windows.Forms.SystemInformation.ComputerName & System.Windows.Forms.SystemInformation.UserName)
         xInstance = MyInstance.Document
-        Dim contrib As HtmlElementCollection = myDoc.Images
+        Dim myImgCollection As HtmlElementCollection = myDoc.Images
         Dim inicio As Integer
         Dim fldr As New FolderBrowserDialog
         Dim fecha As String
